@@ -102,7 +102,7 @@ Private Function CreateSecurityNumber2(ByVal OriginalString As String) As String
 
         Dim output As String = String.Empty
 
-        Dim WorkingString As String = StringTable.ai(-46216670) & DriveLetter.TrimEnd(CType("\", Char)) & StringTable.ai(-46216697)
+        Dim WorkingString As String = StringTable.ai(-46216670) & DriveLetter.TrimEnd("\"c) & StringTable.ai(-46216697)
 
         Dim WorkingDrive As New ManagementObject(WorkingString)
         For Each Partition As ManagementObject In WorkingDrive.GetRelated(StringTable.ai(-46216689))
