@@ -25,9 +25,7 @@ Public Class imUSBSecurity
     Md5Hasher = New System.Security.Cryptography.MD5CryptoServiceProvider()
     byteHash = Md5Hasher.ComputeHash(byteSource)
 
-    Dim MD5myStr As String
-    MD5myStr = System.Text.Encoding.UTF8.GetString(byteHash)
-    Return MD5myStr
+    Return System.Text.Encoding.UTF8.GetString(byteHash)
 
     End Function
 
